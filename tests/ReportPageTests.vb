@@ -1,0 +1,62 @@
+Imports System.Text.RegularExpressions
+Imports Xunit
+
+' Drives the running site over HTTP, on the rows of tests/data.sql.
+Public Class ReportPageTests
+    <Fact>
+    Public Sub OpenPage_ShowsTextsMonthsShopsOfTheRoleAndTheFirstShopsGroups()
+        Dim html = New ReportPage().Html
+        Assert.Contains(">Sale by Product Qty</span>", html)
+        Assert.Contains("value=""Generate Report""", html)
+        Assert.Contains(">Select Product</span>", html)   ' text 17 is missing: the code's default
+        Dim months = Regex.Match(html, "<select name=""cboMonthlyMonth"".*?</select>", RegexOptions.Singleline).Value
+        Assert.Equal(12, Regex.Matches(months, "<option").Count)
+        Assert.Contains(">March</option>", html)
+        Assert.Contains("<option value=""0"">---- All Shop ----</option>", html)
+        Assert.Contains("<option selected=""selected"" value=""1"">Shop A</option>", html)
+        Assert.Contains(">Shop B</option>", html)
+        Assert.DoesNotContain("Shop C", html)
+        Assert.Contains(">G1:Drinks</label>", html)
+        Assert.Contains(">G2:Food</label>", html)
+        Assert.DoesNotContain("Old Drinks", html)
+    End Sub
+
+    <Fact>
+    Public Sub NarrowProducts_GroupsListTheirDeptsAndDeptsTheirProducts()
+        Dim page As New ReportPage()
+        page.Post(page.Tick("G1:Drinks"))
+        Assert.Contains(">D1:Coffee</label>", page.Html)
+        Assert.Contains(">D2:Tea</label>", page.Html)
+        Assert.DoesNotContain("Old Coffee", page.Html)
+        Assert.DoesNotContain("Bakery", page.Html)
+        page.Post(page.Tick("D1:Coffee"))
+        Assert.Contains(">P1:Latte</label>", page.Html)
+        Assert.Contains(">P2:Mocha</label>", page.Html)
+        Assert.DoesNotContain("Old Latte", page.Html)
+        Assert.DoesNotContain("Green Tea", page.Html)
+        page.Post(page.Tick("chkSelAllProduct"))
+        Assert.Equal({"chkbProduct$0", "chkbProduct$1"}, page.Fields.Keys.Where(Function(k) k.StartsWith("chkbProduct$")))
+    End Sub
+
+    <Fact>
+    Public Sub NarrowProducts_SelectAllGroupsAndDeptsListTheirChildren()
+        Dim page As New ReportPage()
+        page.Post(page.Tick("chkSelAllProductGroup"))
+        Assert.Contains(">D4:Bakery</label>", page.Html)
+        page.Post(page.Tick("chkSelAllProductDept"))
+        Assert.Contains(">P4:Green Tea</label>", page.Html)
+        Assert.Contains(">P5:Bread</label>", page.Html)
+    End Sub
+
+    <Fact>
+    Public Sub ShopChoice_ListsTheGroupsOfThoseShopsOnce()
+        Dim page As New ReportPage()
+        page.Post("cboShop", "cboShop=2")
+        Assert.Contains(">G1:Drinks</label>", page.Html)
+        Assert.DoesNotContain("G2:Food", page.Html)
+        page.Post("cboShop", "cboShop=0")
+        Assert.Single(Regex.Matches(page.Html, ">G1:Drinks</label>"))
+        Assert.Contains(">G2:Food</label>", page.Html)
+        Assert.DoesNotContain("Toys", page.Html)
+    End Sub
+End Class
