@@ -71,7 +71,7 @@ Namespace POSBackOfficeReport
                 GetLanguageText(dtLang, 9, strLangName, "Name") & "</td>")
             Dim i As Integer
             For i = 1 To intPeriodCount
-                sbReport.Append("<td align=""center"">" & IIf(bolByMonth, i, displayInvc.DateTimeFormat.GetAbbreviatedMonthName(i)) & "</td>")
+                sbReport.Append("<td align=""center"">" & If(bolByMonth, CStr(i), displayInvc.DateTimeFormat.GetAbbreviatedMonthName(i)) & "</td>")
             Next
             sbReport.Append("<td align=""center"">" & strTotal & "</td></tr>")
 

@@ -59,4 +59,48 @@ Public Class ReportPageTests
         Assert.Contains(">G2:Food</label>", page.Html)
         Assert.DoesNotContain("Toys", page.Html)
     End Sub
+
+    ' Ticks each box in turn through its postback, then generates the report with these field changes.
+    Private Shared Function Generate(boxes() As String, ParamArray changes() As String) As ReportPage
+        Dim page As New ReportPage()
+        For Each box In boxes
+            page.Post(page.Tick(box))
+        Next
+        Return page.Post("", changes.Append("cmdDisplayReport=Generate Report").ToArray())
+    End Function
+
+    <Fact>
+    Public Sub MonthlyReport_SumsTheTickedProductPerDayInTheChosenShops()
+        Dim page = Generate({"G1:Drinks", "D1:Coffee", "P1:Latte"}, "cboShop=0", "cboMonthlyMonth=3", "cboMonthlyYear=2025")
+        Assert.Contains(">Sale by Product Qty All Shops(March 2025)</div>", page.Html)
+        Assert.Matches("<div id=""CreateReportDate"">Report Date: \d\d \w+ \d{4} \d\d:\d\d:\d\d</div>", page.Html)
+        Dim latte = page.ReportRow("P1")
+        Assert.Equal(32, latte.Length)
+        Assert.Equal({"3", "4", "7"}, {latte(4), latte(19), latte(31)})
+        Assert.Equal(29, latte.Count(Function(c) c = "0"))
+        Assert.Null(page.ReportRow("P2"))
+    End Sub
+
+    <Fact>
+    Public Sub YearlyReport_SumsTheTickedProductPerMonthInTheSelectedShop()
+        Dim page = Generate({"G1:Drinks", "D1:Coffee", "P1:Latte"}, "ReportType=optYearLy", "cboYearlyYear=2025")
+        Assert.Contains(">Sale by Product Qty (2025)</div>", page.Html)
+        Assert.Equal({"0", "0", "3", "5", "0", "0", "0", "0", "0", "0", "0", "0", "8"}, page.ReportRow("P1"))
+    End Sub
+
+    <Fact>
+    Public Sub Report_WithNothingTicked_AsksForProducts()
+        Dim page = Generate({})
+        Assert.Contains(">Please select product to view report.</div>", page.Html)
+        Assert.DoesNotContain("<table border", page.Html)
+    End Sub
+
+    <Fact>
+    Public Sub Report_CountsTickedProductsElseThoseOfTickedDeptsElseOfTickedGroups()
+        Dim byGroup = Generate({"G1:Drinks"}, "cboMonthlyMonth=3", "cboMonthlyYear=2025")
+        Assert.Equal({"P1", "P2", "P4"}, {"P1", "P2", "P3", "P4", "P5"}.Where(Function(c) byGroup.ReportRow(c) IsNot Nothing))
+        Assert.Equal("1.5", byGroup.ReportRow("P4").Last())
+        Dim byDept = Generate({"G1:Drinks", "D1:Coffee"}, "cboMonthlyMonth=3", "cboMonthlyYear=2025")
+        Assert.Equal({"P1", "P2"}, {"P1", "P2", "P3", "P4", "P5"}.Where(Function(c) byDept.ReportRow(c) IsNot Nothing))
+    End Sub
 End Class
