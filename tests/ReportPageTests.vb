@@ -103,4 +103,15 @@ Public Class ReportPageTests
         Dim byDept = Generate({"G1:Drinks", "D1:Coffee"}, "cboMonthlyMonth=3", "cboMonthlyYear=2025")
         Assert.Equal({"P1", "P2"}, {"P1", "P2", "P3", "P4", "P5"}.Where(Function(c) byDept.ReportRow(c) IsNot Nothing))
     End Sub
+
+    <Fact>
+    Public Sub Export_DownloadsTheGeneratedReportAsAnExcelFile()
+        Dim page = Generate({"G1:Drinks", "D1:Coffee", "P1:Latte"}, "cboMonthlyMonth=3", "cboMonthlyYear=2025").Post("cmdExportData")
+        Assert.Equal("application/vnd.ms-excel", page.LastResponse.Content.Headers.ContentType.MediaType)
+        Assert.Equal("utf-8", page.LastResponse.Content.Headers.ContentType.CharSet)
+        Assert.Matches("^attachment; filename=SaleByProductQty\d{8}_\d{6}\.xls$", page.LastResponse.Content.Headers.ContentDisposition.ToString())
+        Assert.Contains(">Sale by Product Qty (March 2025)</td>", page.Html)
+        Assert.Equal("3", page.ReportRow("P1").Last())
+        Assert.DoesNotContain("__VIEWSTATE", page.Html)
+    End Sub
 End Class
