@@ -25,4 +25,4 @@ CREATE TABLE IF NOT EXISTS Products (ProductID INT PRIMARY KEY, ProductDeptID IN
 
 -- One line a sale: shop, date and time, product, quantity
 CREATE TABLE IF NOT EXISTS Sales (SaleID INT AUTO_INCREMENT PRIMARY KEY, ShopID INT NOT NULL, SaleDateTime DATETIME NOT NULL,
-  ProductID INT NOT NULL, Qty DECIMAL(12,2) NOT NULL, INDEX (SaleDateTime));
+  ProductID INT NOT NULL, Qty DECIMAL(12,2) NOT NULL);
