@@ -10,9 +10,12 @@ Public Class ReportPage
     Public ReadOnly Fields As New Dictionary(Of String, String)
     Public Html As String
     Public LastResponse As HttpResponseMessage
+    Private ReadOnly pageUrl As String
 
-    Public Sub New()
-        Load(client.GetAsync(Url).Result)
+    ' Opens the page, with query the query string that another page links it with.
+    Public Sub New(Optional query As String = "")
+        pageUrl = Url & query
+        Load(client.GetAsync(pageUrl).Result)
     End Sub
 
     ' Posts the form back as __doPostBack(target) would, with "name=value" changes; a value of Nothing leaves the field out.
@@ -22,7 +25,7 @@ Public Class ReportPage
             Dim parts = change.Split("="c, 2)
             Fields(parts(0)) = parts(1)
         Next
-        Load(client.PostAsync(Url, New FormUrlEncodedContent(Fields)).Result)
+        Load(client.PostAsync(pageUrl, New FormUrlEncodedContent(Fields)).Result)
         Return Me
     End Function
 

@@ -62,7 +62,10 @@ Public Class ReportPageTests
 
     ' Ticks each box in turn through its postback, then generates the report with these field changes.
     Private Shared Function Generate(boxes() As String, ParamArray changes() As String) As ReportPage
-        Dim page As New ReportPage()
+        Return Generate(New ReportPage(), boxes, changes)
+    End Function
+
+    Private Shared Function Generate(page As ReportPage, boxes() As String, ParamArray changes() As String) As ReportPage
         For Each box In boxes
             page.Post(page.Tick(box))
         Next
@@ -84,8 +87,19 @@ Public Class ReportPageTests
     <Fact>
     Public Sub YearlyReport_SumsTheTickedProductPerMonthInTheSelectedShop()
         Dim page = Generate({"G1:Drinks", "D1:Coffee", "P1:Latte"}, "ReportType=optYearLy", "cboYearlyYear=2025")
-        Assert.Contains(">Sale by Product Qty (2025)</div>", page.Html)
+        Assert.Contains(">Sale by Product Qty Shop A(2025)</div>", page.Html)
         Assert.Equal({"0", "0", "3", "5", "0", "0", "0", "0", "0", "0", "0", "0", "8"}, page.ReportRow("P1"))
+    End Sub
+
+    <Fact>
+    Public Sub Report_ForTheDatesOfTheQuery_SumsTheirMonthElseShowsTheDateError()
+        Dim page = Generate(New ReportPage("?fromDate=2025-03-01&toDate=2025-03-31"), {"G1:Drinks", "D1:Coffee", "P1:Latte"},
+            "cboMonthlyMonth=4", "cboMonthlyYear=2026")
+        Assert.Contains(">Sale by Product Qty Shop A(01 March 2025-31 March 2025)</div>", page.Html)
+        Assert.Equal(32, page.ReportRow("P1").Length)
+        Assert.Equal({"3", "3"}, {page.ReportRow("P1")(4), page.ReportRow("P1").Last()})
+        page = Generate(New ReportPage("?fromDate=2025-02-30&toDate=2025-03-31"), {"G1:Drinks"})
+        Assert.Contains(">Conversion from string &quot;2025-02-30&quot; to type &#39;Date&#39; is not valid.</div>", page.Html)
     End Sub
 
     <Fact>
@@ -110,7 +124,7 @@ Public Class ReportPageTests
         Assert.Equal("application/vnd.ms-excel", page.LastResponse.Content.Headers.ContentType.MediaType)
         Assert.Equal("utf-8", page.LastResponse.Content.Headers.ContentType.CharSet)
         Assert.Matches("^attachment; filename=SaleByProductQty\d{8}_\d{6}\.xls$", page.LastResponse.Content.Headers.ContentDisposition.ToString())
-        Assert.Contains(">Sale by Product Qty (March 2025)</td>", page.Html)
+        Assert.Contains(">Sale by Product Qty Shop A(March 2025)</td>", page.Html)
         Assert.Equal("3", page.ReportRow("P1").Last())
         Assert.DoesNotContain("__VIEWSTATE", page.Html)
     End Sub

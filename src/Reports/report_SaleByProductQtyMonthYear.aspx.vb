@@ -458,6 +458,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
                 End If
             Else
                 strProductGroupID = cboShop.SelectedItem.Value
+                strShopName = Server.HtmlEncode(cboShop.SelectedItem.Text) & ", "
             End If
 
             SelProductGroupIDList.Value = ""
@@ -507,6 +508,8 @@ Public Class Reports_report_SaleByProductQtyMonthYear
                 If Not Request.QueryString("fromDate") Is Nothing And Not Request.QueryString("todate") Is Nothing Then
                     dtmBuyDateFrom = CDate(Request.QueryString("fromdate"))
                     dtmBuyDateTo = CDate(Request.QueryString("toDate"))
+                    intMonth = If(optMonthly.Checked, dtmBuyDateFrom.Month, 1)
+                    intYear = dtmBuyDateFrom.Year
 
                     strCriteria = strCriteria & "(" & dtmBuyDateFrom.ToString("dd MMMM yyyy", displayInvc) & "-" & dtmBuyDateTo.ToString("dd MMMM yyyy", displayInvc) & ")"
                 Else
@@ -566,7 +569,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
 
             End If
         Catch ex As Exception
-            errorMsg.InnerHtml = ex.ToString
+            errorMsg.InnerHtml = Server.HtmlEncode(ex.Message)
             Exit Sub
         End Try
     End Sub
