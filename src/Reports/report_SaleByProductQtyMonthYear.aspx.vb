@@ -85,7 +85,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
                 invc = CultureInfo.InvariantCulture
                 dtLangDefault = getProp.GetLangData(999, LanguageRecordType.LANGUAGE_DATA, -1, Request)
 
-                SetLangaugeDataTable()
+                SetLanguageDataTable()
 
                 If Page.IsPostBack = False Then
                     SetTextInLabel()
@@ -153,7 +153,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
         SetDisplayYearCombo(cboYearlyYear, dtLangDefault, langID, strCultureString)
     End Sub
 
-    Private Sub SetLangaugeDataTable()
+    Private Sub SetLanguageDataTable()
         ' Set report language data
         Dim strAppPath As String = Request.PhysicalApplicationPath
         Dim strLangFile As String = "Language01.xml"
@@ -281,7 +281,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
         End If
     End Sub
 
-    Sub chkSelAllAllProductGroup_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkSelAllProductGroup.CheckedChanged
+    Sub chkSelAllProductGroup_CheckedChanged(ByVal sender As Object, ByVal e As EventArgs) Handles chkSelAllProductGroup.CheckedChanged
         Dim i As Integer
 
         For i = 0 To chkbProductGroup.Items.Count - 1
@@ -302,24 +302,24 @@ Public Class Reports_report_SaleByProductQtyMonthYear
         Dim intMatchCount As Integer
         Dim strAryQuery() As String
 
-        Dim strProductGroupID As String
+        Dim strProductDeptID As String
 
-        strProductGroupID = ""
+        strProductDeptID = ""
         For i = 0 To chkbProductDept.Items.Count - 1
             If chkbProductDept.Items(i).Selected = True Then
-                strProductGroupID = strProductGroupID & chkbProductDept.Items(i).Value & ", "
+                strProductDeptID = strProductDeptID & chkbProductDept.Items(i).Value & ", "
             End If
         Next
-        If strProductGroupID = "" Then
-            strProductGroupID = "-1"
+        If strProductDeptID = "" Then
+            strProductDeptID = "-1"
         Else
-            strProductGroupID = Mid(strProductGroupID, 1, Len(strProductGroupID) - 2)
+            strProductDeptID = Mid(strProductDeptID, 1, Len(strProductDeptID) - 2)
         End If
 
         dtProductData.Columns.Add("ProductName", GetType(String))
         dtProductData.Columns.Add("ProductID", GetType(Integer))
 
-        dtData = ReportShareSQL.ListProductByProductDept(objDB, objCnn, strProductGroupID, bolDisplayDeletedProduct)
+        dtData = ReportShareSQL.ListProductByProductDept(objDB, objCnn, strProductDeptID, bolDisplayDeletedProduct)
         For i = 0 To dtData.Rows.Count - 1
             drow = dtProductData.NewRow
             drow("ProductName") = dtData.Rows(i).Item("ProductCode") & ":" & dtData.Rows(i).Item("ProductName")
@@ -434,7 +434,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
 
     Protected Sub cmdDisplayReport_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdDisplayReport.Click
         Dim g As Integer
-        Dim strProductGroupID As String = ""
+        Dim strShopID As String = ""
         Dim strShopName As String = ""
         Dim bolByMonth As Boolean
 
@@ -449,15 +449,15 @@ Public Class Reports_report_SaleByProductQtyMonthYear
 
             If cboShop.SelectedItem.Value = 0 Then
                 'if select all product group level
-                strProductGroupID = ""
+                strShopID = ""
                 For g = 1 To cboShop.Items.Count - 1
-                    strProductGroupID = strProductGroupID & cboShop.Items(g).Value & ", "
+                    strShopID = strShopID & cboShop.Items(g).Value & ", "
                 Next
-                If strProductGroupID <> "" Then
-                    strProductGroupID = Mid(strProductGroupID, 1, Len(strProductGroupID) - 2)
+                If strShopID <> "" Then
+                    strShopID = Mid(strShopID, 1, Len(strShopID) - 2)
                 End If
             Else
-                strProductGroupID = cboShop.SelectedItem.Value
+                strShopID = cboShop.SelectedItem.Value
                 strShopName = Server.HtmlEncode(cboShop.SelectedItem.Text) & ", "
             End If
 
@@ -555,7 +555,7 @@ Public Class Reports_report_SaleByProductQtyMonthYear
                 End If
 
                 ResultData.InnerHtml = objRpt.SaleByProductQty_MonthYear(objCnn, GrayBGColor(), _
-                 AdminBGColor(), Session("LangID"), intMonth, intYear, strProductGroupID, SelProductGroupIDList.Value, SelProductDeptIDList.Value, SelProductIDList.Value, bolByMonth, strAppPath)
+                 AdminBGColor(), Session("LangID"), intMonth, intYear, strShopID, SelProductGroupIDList.Value, SelProductDeptIDList.Value, SelProductIDList.Value, bolByMonth, strAppPath)
 
                 Dim strLangName As String = "lang" & Session("LangID").ToString
                 Dim ReportCreateDate As DateTime = POSUtilSQL.GetServerCurrentDateTime(objDB, objCnn)
