@@ -62,9 +62,6 @@ Public Class Reports_report_SaleByProductQtyMonthYear
     Dim strLangColumnName As String = "Lang2"
     Dim FormatObject As New FormatClass
     Dim bolDisplayDeletedProduct As Boolean = False
-    Dim dtResult As DataTable
-    Dim lstItem As ListItem
-    Dim i As Integer
 
 
 #End Region
@@ -159,14 +156,12 @@ Public Class Reports_report_SaleByProductQtyMonthYear
         Dim strLangFile As String = "Language01.xml"
         Dim iLangTextID As Integer = 213
 
-        Dim strLangName As String
         Dim intLangDefRowID As Integer
         If Session("LangID") Is Nothing Then
             Session("LangID") = 1
         End If
 
-        strLangName = "lang" & Session("LangID").ToString
-        dtLangData = POSBackOfficeReport.BackOfficeReport.GetLanguageDataTable(strAppPath, strLangFile, CStr(iLangTextID), 1)
+        dtLangData = POSBackOfficeReport.BackOfficeReport.GetLanguageDataTable(strAppPath, strLangFile, CStr(iLangTextID), LanguageRecordType.LANGUAGE_DATA)
 
         intLangDefRowID = 6
         dtSaleReportLangData = getProp.GetLangData(intLangDefRowID, LanguageRecordType.LANGUAGE_DATA, -1, Request)
@@ -541,12 +536,9 @@ Public Class Reports_report_SaleByProductQtyMonthYear
 
                 End If
                 HeaderResult.InnerHtml = strCriteria
-                Dim ObjFunc As New BackOfficeReport
-
                 Dim strAppPath As String = Util.GetLangPath(Request.PhysicalApplicationPath)
 
                 Dim objRpt As New BackOfficeReport
-                Dim strSelectedProd As String = ""
 
                 If optMonthly.Checked = True Then
                     bolByMonth = True
